@@ -91,6 +91,7 @@ Partial Class main
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.dgv.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
+        Me.dgv.ColumnCount = 1
         Me.dgv.Location = New System.Drawing.Point(30, 141)
         Me.dgv.Name = "dgv"
         Me.dgv.Size = New System.Drawing.Size(469, 193)

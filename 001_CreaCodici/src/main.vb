@@ -77,11 +77,13 @@ Public Class main
             Timer1.Start()
         Else
             Label5.Text = "SELEZIONARE IL FILE DA IMPORTARE"
+            Panel1.Visible = False
             Button1.Visible = True
             Button2.Visible = True
             Timer1.Interval = 1500
             Timer1.Enabled = False
             Timer1.Stop()
+            controllo_cartella()
 
         End If
 
@@ -140,12 +142,13 @@ Public Class main
     End Sub
 
     Private Sub leggini()
-        Dim appath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
-        appath = Replace(UCase(appath), "FILE:\", "") & "\"
-        serverpathd = "ftp://203.0.113.10/tariffe.example/TariffarioTabacchi/"
+        Dim appath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+        appath = appath & "\"
+        serverpathd = IniRead(appath & "config.ini", "FTP", "serverpath", "", False)
         user = "utenteftp"
         passwordftp = "<FTP_PASSWORD>"
         localpathd = appath & "Tariffario"
+        localpath = localpathd & "\"
 
 
         serverarca = IniRead(appath & "config.ini", "DATABASE", "server", "", False)
@@ -156,6 +159,33 @@ Public Class main
         Timer1.Stop()
 
     End Sub
+
+    ''' <summary>
+    ''' Reads Key in [Section] of an INI file, names matched regardless of case, as TestCash's
+    ''' Form1.IniRead does: lpDefault when the file, the section or the key is missing, and with
+    ''' bRaiseError an exception when that leaves the value empty.
+    ''' </summary>
+    Friend Function IniRead(ByVal Filename As String, ByVal Section As String, ByVal Key As String, Optional ByVal lpDefault As String = "", Optional ByVal bRaiseError As Boolean = False) As String
+        Dim valore As String = lpDefault
+        Dim sezione As String = Nothing
+        If File.Exists(Filename) Then
+            For Each riga As String In File.ReadAllLines(Filename)
+                riga = riga.Trim()
+                If riga.StartsWith("[") AndAlso riga.EndsWith("]") Then
+                    sezione = riga.Substring(1, riga.Length - 2).Trim()
+                ElseIf riga.Contains("=") AndAlso String.Equals(sezione, Section, StringComparison.OrdinalIgnoreCase) _
+                    AndAlso String.Equals(riga.Substring(0, riga.IndexOf("=")).Trim(), Key, StringComparison.OrdinalIgnoreCase) Then
+                    valore = riga.Substring(riga.IndexOf("=") + 1).Trim()
+                    Exit For
+                End If
+            Next
+        End If
+        If valore = "" And bRaiseError Then Throw New Exception( _
+              If(File.Exists(Filename), _
+              "La sezione o la chiave sono errate oppure l’accesso al file non è consentito", _
+              "Impossibile aprire il file INI" + Filename))
+        Return valore
+    End Function
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         End
@@ -502,8 +532,7 @@ Public Class main
         Dim contariga As Integer = 0
         dgv.Rows.Clear()
         Dim numerorigadoc As Int16 = 0
-        ' The first pass leaves ulttig equal to the ROW count; importadati relies on this to skip
-        ' ahead.
+        ' The first pass leaves ulttig equal to the ROW count.
         ulttig = 0
 
         While riga IsNot Nothing
@@ -1367,11 +1396,8 @@ Public Class main
             If dgv(0, iRowIndex).Value <> "" And UCase(Mid(dgv(0, iRowIndex).Value, 1, 9)) <> "MATRICOLA" Then
                 ulttig = iRowIndex
                 importdoc(iRowIndex)
-                ' importdoc sets ulttig to the number of ROW lines in the file, so the next
-                ' iteration resumes at grid row ulttig. Example: 5 ROW lines give ulttig = 5 and
-                ' iRowIndex = 4, so Next moves to row 5. A later call for the same file finds the
-                ' reference already stored and inserts nothing.
-                iRowIndex = ulttig - 1
+                ' importdoc reads the whole file as one document, so the file is done.
+                Exit For
 
 
             Else

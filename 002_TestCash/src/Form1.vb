@@ -164,14 +164,37 @@ Public Class Form1
     End Sub
 
 
-    Private Declare Auto Function GetPrivateProfileString Lib "kernel32.dll" ( _
+    ''' <summary>
+    ''' Gives what the Windows call gave: the key's value in that section, names matched regardless
+    ''' of case, or lpDefault when the file, the section or the key is missing, copied into the
+    ''' start of lpReturnedString (at most nSize - 1 characters); it returns the count copied.
+    ''' </summary>
+    Private Function GetPrivateProfileString( _
         ByVal lpApplicationName As String, _
         ByVal lpKeyName As String, _
         ByVal lpDefault As String, _
-        ByVal lpReturnedString As String, _
+        ByRef lpReturnedString As String, _
         ByVal nSize As Integer, _
         ByVal lpFileName As String _
     ) As Integer
+        Dim valore As String = lpDefault
+        Dim sezione As String = Nothing
+        If System.IO.File.Exists(lpFileName) Then
+            For Each riga As String In System.IO.File.ReadAllLines(lpFileName)
+                riga = riga.Trim()
+                If riga.StartsWith("[") AndAlso riga.EndsWith("]") Then
+                    sezione = riga.Substring(1, riga.Length - 2).Trim()
+                ElseIf riga.Contains("=") AndAlso String.Equals(sezione, lpApplicationName, StringComparison.OrdinalIgnoreCase) _
+                    AndAlso String.Equals(riga.Substring(0, riga.IndexOf("=")).Trim(), lpKeyName, StringComparison.OrdinalIgnoreCase) Then
+                    valore = riga.Substring(riga.IndexOf("=") + 1).Trim()
+                    Exit For
+                End If
+            Next
+        End If
+        If valore.Length > nSize - 1 Then valore = valore.Substring(0, nSize - 1)
+        lpReturnedString = valore & lpReturnedString.Substring(valore.Length)
+        Return valore.Length
+    End Function
     Private Declare Auto Function WritePrivateProfileString Lib "kernel32.dll" ( _
         ByVal lpApplicationName As String, _
         ByVal lpKeyName As String, _
@@ -249,8 +272,8 @@ Public Class Form1
         Dim execPath As String
         Dim assemblyCorrente As System.Reflection.Assembly
         assemblyCorrente = System.Reflection.Assembly.GetExecutingAssembly()
-        execPath = System.IO.Path.GetDirectoryName(assemblyCorrente.GetName().CodeBase)
-        execPath = Replace(UCase(execPath), "FILE:\", "") + "\"
+        execPath = System.IO.Path.GetDirectoryName(assemblyCorrente.Location)
+        execPath = execPath + "\"
         indirizzoip = IniRead(execPath & "retail.ini", "RENDIRESTO", "ip")
     End Sub
     Friend Function IniRead(ByVal Filename As String, ByVal Section As String, ByVal Key As String, Optional ByVal lpDefault As String = "", Optional ByVal bRaiseError As Boolean = False) As String
