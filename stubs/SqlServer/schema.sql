@@ -9,10 +9,10 @@ CREATE TABLE DOTes (
     NumeroDoc TEXT COLLATE SQLSERVER,
     NumeroDocI INTEGER GENERATED ALWAYS AS (CAST(NumeroDoc AS INTEGER)),
     DataDoc TEXT, Cd_MGEsercizio TEXT COLLATE SQLSERVER, EsAnno INTEGER, Cd_VL TEXT COLLATE SQLSERVER,
-    Decimali INTEGER, DecimaliPrzUn INTEGER, Cambio REAL, MagPFlag INTEGER, MagAFlag INTEGER,
-    Cd_PG TEXT COLLATE SQLSERVER, Colli INTEGER, PesoLordo REAL, PesoNetto REAL, VolumeTotale REAL,
-    NotePiede TEXT, AbbuonoV REAL, RigheMerce INTEGER, RigheSpesa INTEGER, RigheMerceEvadibili INTEGER,
-    RigheSpesaEvadibili INTEGER, AccontoPerc REAL, AccontoFissoV REAL, AccontoV REAL,
+    Decimali INTEGER, DecimaliPrzUn INTEGER, Cambio FLOAT, MagPFlag INTEGER, MagAFlag INTEGER,
+    Cd_PG TEXT COLLATE SQLSERVER, Colli INTEGER, PesoLordo FLOAT, PesoNetto FLOAT, VolumeTotale FLOAT,
+    NotePiede TEXT, AbbuonoV FLOAT, RigheMerce INTEGER, RigheSpesa INTEGER, RigheMerceEvadibili INTEGER,
+    RigheSpesaEvadibili INTEGER, AccontoPerc FLOAT, AccontoFissoV FLOAT, AccontoV FLOAT,
     CGCorrispondenzaIvaMerce INTEGER, FTE_Status TEXT, Reserved_1 TEXT,
     NumeroDocRif TEXT COLLATE SQLSERVER, IvaSplit INTEGER
 );
@@ -20,31 +20,31 @@ CREATE TABLE DORig (
     Id_DORig INTEGER PRIMARY KEY AUTOINCREMENT,
     Id_DOTes INTEGER, Contabile INTEGER, NumeroDoc TEXT COLLATE SQLSERVER, DataDoc TEXT,
     Cd_MGEsercizio TEXT COLLATE SQLSERVER, Cd_DO TEXT COLLATE SQLSERVER, TipoDocumento TEXT COLLATE SQLSERVER,
-    Cd_CF TEXT COLLATE SQLSERVER, Cd_VL TEXT COLLATE SQLSERVER, Cambio REAL, Decimali INTEGER,
+    Cd_CF TEXT COLLATE SQLSERVER, Cd_VL TEXT COLLATE SQLSERVER, Cambio FLOAT, Decimali INTEGER,
     DecimaliPrzUn INTEGER, Riga INTEGER, TipoPC TEXT, Cd_Ar TEXT COLLATE SQLSERVER, Descrizione TEXT,
     Cd_ARMisura TEXT COLLATE SQLSERVER, Cd_CGConto TEXT COLLATE SQLSERVER, Cd_Aliquota TEXT COLLATE SQLSERVER,
-    Cd_Aliquota_R TEXT COLLATE SQLSERVER, Qta REAL, FattoreToUM1 REAL, QtaEvadibile REAL, QtaEvasa REAL,
-    PrezzoUnitarioV REAL, PrezzoAddizionaleV REAL, PrezzoTotaleV REAL, PrezzoTotaleMovFree REAL,
-    PrezzoTotaleMovE REAL, Omaggio INTEGER, DataConsegna TEXT, Evasa INTEGER, Evadibile INTEGER,
-    Esecutivo INTEGER, Reserved_1 TEXT, CAPartenza INTEGER, CADurata INTEGER, FattoreScontoRiga REAL,
-    FattoreScontoAddizionale REAL, FattoreScontoTotale REAL, FattoreProvv_1 REAL, FattoreProvv_2 REAL,
+    Cd_Aliquota_R TEXT COLLATE SQLSERVER, Qta FLOAT, FattoreToUM1 FLOAT, QtaEvadibile FLOAT, QtaEvasa FLOAT,
+    PrezzoUnitarioV FLOAT, PrezzoAddizionaleV FLOAT, PrezzoTotaleV FLOAT, PrezzoTotaleMovFree FLOAT,
+    PrezzoTotaleMovE FLOAT, Omaggio INTEGER, DataConsegna TEXT, Evasa INTEGER, Evadibile INTEGER,
+    Esecutivo INTEGER, Reserved_1 TEXT, CAPartenza INTEGER, CADurata INTEGER, FattoreScontoRiga FLOAT,
+    FattoreScontoAddizionale FLOAT, FattoreScontoTotale FLOAT, FattoreProvv_1 FLOAT, FattoreProvv_2 FLOAT,
     ImportiIvati INTEGER, DoIntentoFix INTEGER, Cd_CACda TEXT, Cd_CAVda TEXT, Cd_MG_P TEXT COLLATE SQLSERVER
 );
 CREATE TABLE DOTotali (
     Id_DOTotali INTEGER PRIMARY KEY AUTOINCREMENT,
-    Id_DoTes INTEGER, Cambio REAL, AbbuonoV REAL, AccontoV REAL, AccontoE REAL,
-    TotImponibileV REAL, TotImponibileE REAL, TotImpostaV REAL, TotImpostaE REAL,
-    TotDocumentoV REAL, TotDocumentoE REAL, TotMerceLordoV REAL, TotMerceNettoV REAL,
-    TotEsenteV REAL, TotEsenteE REAL, TotSpese_TV REAL, TotSpese_NV REAL, TotSpese_MV REAL,
-    TotSpese_BV REAL, TotSpese_AV REAL, TotSpese_VV REAL, TotSpese_ZV REAL, TotSpese_RV REAL,
-    TotScontoV REAL, TotScontoE REAL, TotOmaggio_MV REAL, TotOmaggio_ME REAL, TotOmaggio_IV REAL,
-    TotOmaggio_IE REAL, TotaPagareV REAL, TotaPagareE REAL, TotProvvigione_1V REAL,
-    TotProvvigione_2V REAL, RA_ImportoV REAL, RA_ImportoE REAL, TotImpostaRCV REAL, TotImpostaRCE REAL
+    Id_DoTes INTEGER, Cambio FLOAT, AbbuonoV FLOAT, AccontoV FLOAT, AccontoE FLOAT,
+    TotImponibileV FLOAT, TotImponibileE FLOAT, TotImpostaV FLOAT, TotImpostaE FLOAT,
+    TotDocumentoV FLOAT, TotDocumentoE FLOAT, TotMerceLordoV FLOAT, TotMerceNettoV FLOAT,
+    TotEsenteV FLOAT, TotEsenteE FLOAT, TotSpese_TV FLOAT, TotSpese_NV FLOAT, TotSpese_MV FLOAT,
+    TotSpese_BV FLOAT, TotSpese_AV FLOAT, TotSpese_VV FLOAT, TotSpese_ZV FLOAT, TotSpese_RV FLOAT,
+    TotScontoV FLOAT, TotScontoE FLOAT, TotOmaggio_MV FLOAT, TotOmaggio_ME FLOAT, TotOmaggio_IV FLOAT,
+    TotOmaggio_IE FLOAT, TotaPagareV FLOAT, TotaPagareE FLOAT, TotProvvigione_1V FLOAT,
+    TotProvvigione_2V FLOAT, RA_ImportoV FLOAT, RA_ImportoE FLOAT, TotImpostaRCV FLOAT, TotImpostaRCE FLOAT
 );
 CREATE TABLE DOIva (
     Id_DOIva INTEGER PRIMARY KEY AUTOINCREMENT,
-    Id_DOTes INTEGER, Cd_Aliquota TEXT COLLATE SQLSERVER, Aliquota REAL, Cambio REAL,
-    ImponibileV REAL, ImpostaV REAL, Omaggio INTEGER, Cd_CGConto TEXT COLLATE SQLSERVER
+    Id_DOTes INTEGER, Cd_Aliquota TEXT COLLATE SQLSERVER, Aliquota FLOAT, Cambio FLOAT,
+    ImponibileV FLOAT, ImpostaV FLOAT, Omaggio INTEGER, Cd_CGConto TEXT COLLATE SQLSERVER
 );
 CREATE TABLE DO (
     Cd_Do TEXT COLLATE SQLSERVER, TipoDocumento TEXT COLLATE SQLSERVER,
@@ -59,5 +59,5 @@ CREATE TABLE AR (
     Cd_Aliquota_V TEXT COLLATE SQLSERVER, xCd_Web TEXT COLLATE SQLSERVER
 );
 CREATE TABLE Aliquota (
-    Cd_Aliquota TEXT COLLATE SQLSERVER, Aliquota REAL
+    Cd_Aliquota TEXT COLLATE SQLSERVER, Aliquota FLOAT
 );
