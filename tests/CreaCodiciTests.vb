@@ -16,14 +16,15 @@ Public Class CreaCodiciTests
         Return cartella
     End Function
 
-    ' A copy of the build output, Tariffario\storico\ included, with its own config.ini.
+    ' A copy of the build output with its folders, Tariffario\storico\ included but not what a
+    ' start left in them, and its own config.ini.
     Private Shared Function Programma(ByVal config As String) As String
         Dim origine As String = Uscita("001_CreaCodici/src")
         Dim cartella As String = Temporanea()
         For Each sotto As String In Directory.GetDirectories(origine, "*", SearchOption.AllDirectories)
             Directory.CreateDirectory(sotto.Replace(origine, cartella))
         Next
-        For Each file As String In Directory.GetFiles(origine, "*", SearchOption.AllDirectories)
+        For Each file As String In Directory.GetFiles(origine)
             IO.File.Copy(file, file.Replace(origine, cartella))
         Next
         IO.File.WriteAllText(Path.Combine(cartella, "config.ini"), config)
@@ -49,21 +50,29 @@ Public Class CreaCodiciTests
         Call New Random().NextBytes(contenuto)
         IO.File.WriteAllBytes(Path.Combine(tariffe, nome), contenuto)
         Dim cartella As String = Programma(ConfigFtp)
-        Using ftp As Process = ServerFtp(servita), creacodici As Processo = Avvia(cartella, parola)
-            Assert.True(creacodici.Finito())
-            Assert.Equal(contenuto, IO.File.ReadAllBytes(Path.Combine(cartella, "Tariffario", nome)))
+        Dim ftp As Process = ServerFtp(servita)
+        Try
+            Using creacodici As Processo = Avvia(cartella, parola)
+                Assert.True(creacodici.Finito())
+                Assert.Equal(contenuto, IO.File.ReadAllBytes(Path.Combine(cartella, "Tariffario", nome)))
+            End Using
+        Finally
             ftp.Kill()
-        End Using
+        End Try
     End Sub
 
     <Fact>
     Public Sub FileAssenteSulServer_NonLasciaNullaEFinisce()
         Dim cartella As String = Programma(ConfigFtp)
-        Using ftp As Process = ServerFtp(Temporanea()), creacodici As Processo = Avvia(cartella, "DEL_assente.xls")
-            Assert.True(creacodici.Finito())
-            Assert.Empty(Directory.GetFiles(Path.Combine(cartella, "Tariffario")))
+        Dim ftp As Process = ServerFtp(Temporanea())
+        Try
+            Using creacodici As Processo = Avvia(cartella, "DEL_assente.xls")
+                Assert.True(creacodici.Finito())
+                Assert.Empty(Directory.GetFiles(Path.Combine(cartella, "Tariffario")))
+            End Using
+        Finally
             ftp.Kill()
-        End Using
+        End Try
     End Sub
 
     ' Debian's pyftpdlib on 127.0.0.1:2121, with the user and password that leggini names.

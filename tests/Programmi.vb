@@ -99,11 +99,16 @@ Public Module Programmi
         End Using
     End Function
 
+    ' The first X window named exactly so, or "".
+    Private Function Cerca(ByVal nome As String) As String
+        Return Xdotool("search --name ""^" & nome & "$""").Split(ControlChars.Lf)(0)
+    End Function
+
     ''' <summary>The X window named exactly so: a form, a control with text, or a message box.</summary>
     Public Function Finestra(ByVal nome As String, Optional ByVal secondi As Integer = 30) As String
         Dim id As String = ""
         Attendi(Function()
-                    id = Xdotool("search --name ""^" & nome & "$""").Split(ControlChars.Lf)(0)
+                    id = Cerca(nome)
                     Return id <> ""
                 End Function, secondi)
         Assert.True(id <> "", "finestra " & nome & " assente")
@@ -117,7 +122,7 @@ Public Module Programmi
 
     ''' <summary>Answers a message box with its default button; False when none is open.</summary>
     Public Function Rispondi(ByVal titolo As String) As Boolean
-        Dim id As String = Xdotool("search --name ""^" & titolo & "$""").Split(ControlChars.Lf)(0)
+        Dim id As String = Cerca(titolo)
         If id = "" Then Return False
         Xdotool("windowfocus --sync " & id & " key Return")
         Thread.Sleep(500)
