@@ -166,6 +166,33 @@ Public Class CreaCodiciTests
     End Sub
 
     <Fact>
+    Public Sub RispostaNo_SpostaIlFileSenzaImportarloEPassaAlSeguente()
+        Dim db As String = Path.Combine(Temporanea(), "gestionale.db")
+        Using sql As Processo = StandIn("SqlServer", """" & db & """")
+            Dim cartella As String = Programma(ConfigDatabase)
+            Dim tariffario As String = Path.Combine(cartella, "Tariffario")
+            Dim storico As String = Path.Combine(tariffario, "storico")
+            For Each rif As String In New String() {"R1", "R2"}
+                IO.File.WriteAllText(Path.Combine(tariffario, rif & ".csv"), "HEADER;" & rif & ";C000123;a;b;c;d;e;" & DateTime.Now.ToString("dd/MM/yyyy") & ";f;g;h;i;j;PG1" & vbLf & "ROW;1;ART1;2;5.50" & vbLf)
+            Next
+            Using creacodici As Processo = Avvia(cartella, "")
+                Finestra("IMPORTO")
+                Clicca("No")
+                Assert.True(Attendi(Function() Directory.GetFiles(storico).Length = 1))
+                Dim rifiutato As String = Path.GetFileNameWithoutExtension(Directory.GetFiles(storico)(0))
+                Assert.True(Attendi(Function()
+                                        Rispondi("IMPORTO")
+                                        Rispondi("CreaCodici")
+                                        Return Directory.GetFiles(tariffario, "*.csv").Length = 0
+                                    End Function, 120))
+                Assert.Equal(2, Directory.GetFiles(storico).Length)
+                Assert.Equal(If(rifiutato = "R1", "R2", "R1"), CStr(Righe(db, "SELECT NumeroDocRif FROM DOTes").Single()("NumeroDocRif")))
+                Assert.False(creacodici.P.HasExited)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConfigurazioneSenzaServer_AvvisaEFinisce()
         Dim cartella As String = Programma("[DATABASE]" & vbLf & "nomedb=gestionale" & vbLf)
         IO.File.WriteAllText(Path.Combine(cartella, "Tariffario", "a.csv"), "HEADER;R1" & vbLf)

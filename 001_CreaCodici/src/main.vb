@@ -1318,6 +1318,9 @@ Public Class main
             ' storico, so the folder empties.
             If FileSystem.Dir(localpath & "*.csv") <> "" Then
                 nfile = FileSystem.Dir(localpath & "*.csv")
+                Dim nome As String = localpath & nfile
+                txtnomefile.Text = nome
+                txtfile.Text = nfile
 
                 If MsgBox("TROVATO FILE " & nfile, MsgBoxStyle.YesNo, "IMPORTO") = MsgBoxResult.Yes Then
                     Me.Cursor = Cursors.WaitCursor
@@ -1325,13 +1328,10 @@ Public Class main
                     Label7.BackColor = Color.White
                     Label7.ForeColor = Color.Blue
                     Label7.Text = "Importazione dati in griglia attendere...."
-                    Dim nome As String = localpath & nfile
 
                     System.Threading.Thread.Sleep(2000)
 
 
-                    txtnomefile.Text = nome
-                    txtfile.Text = nfile
                     leggifile()
 
                     Label7.BackColor = Color.Blue
