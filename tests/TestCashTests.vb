@@ -18,15 +18,20 @@ Public Class TestCashTests
         End If
     End Sub
 
+    ' The program has stopped reading the device's status: no read in three of its 500 ms ticks.
+    Private Sub LetturaFerma(ByVal dispositivo As Processo)
+        Dim letture As Integer = dispositivo.Conta("TRANSACTION_STATUS")
+        Thread.Sleep(1500)
+        Assert.Equal(letture, dispositivo.Conta("TRANSACTION_STATUS"))
+    End Sub
+
     <Fact>
     Public Sub RichiediImporto_ConDebug_SegueIlPagamentoFinoA51ELaFinestraResta()
         Using dispositivo As Processo = StandIn("CashDevice", ""), programma As Processo = TestCash()
             Prepara(True, "1500")
             Clicca("Richiedi importo")
             Assert.True(dispositivo.Attendi("status=51 requested=1500 paid=1500 dispensed=0 notdispensed=0 doc=1"))
-            Dim letture As Integer = dispositivo.Conta("TRANSACTION_STATUS")
-            Thread.Sleep(1500)
-            Assert.Equal(letture, dispositivo.Conta("TRANSACTION_STATUS"))
+            LetturaFerma(dispositivo)
             Assert.False(programma.P.HasExited)
             Assert.Contains("RX START_TRANSACTION amount=00001500 currency=58 doc=1", dispositivo.Log())
         End Using
@@ -63,9 +68,7 @@ Public Class TestCashTests
             Assert.True(dispositivo.Attendi("status=41 requested=1500 paid=500"))
             Clicca("Annulla")
             Assert.True(dispositivo.Attendi("status=50 requested=1500 paid=500"))
-            Dim letture As Integer = dispositivo.Conta("TRANSACTION_STATUS")
-            Thread.Sleep(1500)
-            Assert.Equal(letture, dispositivo.Conta("TRANSACTION_STATUS"))
+            LetturaFerma(dispositivo)
             Assert.Equal(2, dispositivo.Conta("RX CANCEL_TRANSACTION"))
         End Using
     End Sub
