@@ -99,9 +99,9 @@ Public Module Programmi
         End Using
     End Function
 
-    ' The first X window named exactly so, or "".
+    ' The first X window named exactly so and shown on screen, or "".
     Private Function Cerca(ByVal nome As String) As String
-        Return Xdotool("search --name ""^" & nome & "$""").Split(ControlChars.Lf)(0)
+        Return Xdotool("search --onlyvisible --name ""^" & nome & "$""").Split(ControlChars.Lf)(0)
     End Function
 
     ''' <summary>The X window named exactly so: a form, a control with text, or a message box.</summary>
