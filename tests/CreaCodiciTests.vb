@@ -113,7 +113,8 @@ Public Class CreaCodiciTests
     End Function
 
     ' Starts the program without a keyword and answers its message boxes with their default
-    ' buttons until the order files are gone from Tariffario\ or the program ends.
+    ' buttons until the order files are gone from Tariffario\ or the program ends; then checks
+    ' that it holds none of them open, the one skipped as already imported included.
     Private Shared Sub Importa(ByVal cartella As String)
         Dim tariffario As String = Path.Combine(cartella, "Tariffario")
         Using creacodici As Processo = Avvia(cartella, "")
@@ -123,6 +124,13 @@ Public Class CreaCodiciTests
                                     Rispondi("Attenzione")
                                     Return creacodici.P.HasExited OrElse Directory.GetFiles(tariffario, "*.csv").Length = 0
                                 End Function, 120))
+            ' A file moved since reads "...csv (deleted)" there: Mono moves by copy and delete.
+            Dim info As New ProcessStartInfo("find", "/proc/" & creacodici.P.Id & "/fd -lname ""*.csv*""")
+            info.UseShellExecute = False
+            info.RedirectStandardOutput = True
+            Using find As Process = Process.Start(info)
+                Assert.Equal("", find.StandardOutput.ReadToEnd())
+            End Using
         End Using
     End Sub
 
@@ -155,10 +163,14 @@ Public Class CreaCodiciTests
                          New Object() {r1("Cd_Do"), r1("NumeroDocRif"), r1("Cd_CF"), r1("DataDoc"), r1("RigheMerce")})
             Dim id As Long = CLng(r1("Id_DoTes"))
             Dim righeR1 As List(Of Dictionary(Of String, Object)) = Righe(db, "SELECT * FROM DORig WHERE Id_DOTes = " & id & " ORDER BY Riga")
-            Assert.Equal(New Object() {"Articolo uno", "PZ", 5.5, 11.0, "ART2", "NR", 3.0, 3.0},
-                         righeR1.SelectMany(Function(r) New Object() {r("Descrizione"), r("Cd_ARMisura"), r("PrezzoUnitarioV"), r("PrezzoTotaleV")}).ToArray())
-            Assert.Equal(14.0, Righe(db, "SELECT * FROM DOTotali WHERE Id_DoTes = " & id).Single()("TotImponibileV"))
-            Assert.Equal(14.0, Righe(db, "SELECT * FROM DOIva WHERE Id_DOTes = " & id).Single()("ImponibileV"))
+            Assert.Equal(New Object() {"A001", "Articolo uno", "PZ", 2.0, 2.0, 5.5, 11.0, DBNull.Value, "ART2", "NR", 1.0, 1.0, 3.0, 3.0},
+                         righeR1.SelectMany(Function(r) New Object() {r("Cd_Ar"), r("Descrizione"), r("Cd_ARMisura"), r("Qta"), r("QtaEvadibile"), r("PrezzoUnitarioV"), r("PrezzoTotaleV")}).ToArray())
+            ' Taxable 14.00 at 22%: tax 3.08, document 17.08; the merchandise is the lines' 14.00.
+            Dim totali As Dictionary(Of String, Object) = Righe(db, "SELECT * FROM DOTotali WHERE Id_DoTes = " & id).Single()
+            Assert.Equal(New Object() {14.0, 3.08, 17.08, 14.0, 14.0, 17.08},
+                         New Object() {totali("TotImponibileV"), totali("TotImpostaV"), totali("TotDocumentoV"), totali("TotMerceLordoV"), totali("TotMerceNettoV"), totali("TotaPagareV")})
+            Dim iva As Dictionary(Of String, Object) = Righe(db, "SELECT * FROM DOIva WHERE Id_DOTes = " & id).Single()
+            Assert.Equal(New Object() {14.0, 3.08}, New Object() {iva("ImponibileV"), iva("ImpostaV")})
             Assert.Equal(3, Righe(db, "SELECT * FROM DORig").Count)
             Assert.Equal(New String() {"a.csv", "b.csv", "c.csv"},
                          Directory.GetFiles(Path.Combine(cartella, "Tariffario", "storico")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())

@@ -3,8 +3,8 @@ Imports TestCash.SolvanoNetworkDriver.Source
 
 ''' <summary>TestCash's jobs, from its window and its command line, against the device stand-in.</summary>
 Public Class TestCashTests
-    Private Function TestCash(Optional ByVal riga As String = "") As Processo
-        Dim cartella As String = Uscita("002_TestCash/src")
+    Private Function TestCash(Optional ByVal riga As String = "", Optional ByVal cartella As String = "") As Processo
+        If cartella = "" Then cartella = Uscita("002_TestCash/src")
         Return New Processo(Path.Combine(cartella, "TestCash.exe"), If(riga = "", "", """" & riga & """"), cartella)
     End Function
 
@@ -85,8 +85,24 @@ Public Class TestCashTests
     End Sub
 
     <Fact>
+    Public Sub ChiaveDiRetailIni_FirmaIComandi()
+        ' A copy of the program whose retail.ini gives the key of a device set to another one.
+        Dim cartella As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(cartella)
+        For Each file As String In Directory.GetFiles(Uscita("002_TestCash/src"))
+            IO.File.Copy(file, Path.Combine(cartella, Path.GetFileName(file)))
+        Next
+        IO.File.WriteAllText(Path.Combine(cartella, "retail.ini"), "[RENDIRESTO]" & vbLf & "ip=127.0.0.1" & vbLf & "chiave=un_altra_chiave" & vbLf)
+        Using dispositivo As Processo = StandIn("CashDevice", "-1 un_altra_chiave"), programma As Processo = TestCash("VERSAMENTO|1500", cartella)
+            Assert.True(programma.Finito())
+            Assert.Equal(1, dispositivo.Conta("status=51 requested=1500 paid=1500"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Avvio_AnnullaLaTransazioneInSospeso()
         Using dispositivo As Processo = StandIn("CashDevice", "500")
+            SolvanoCommand.Chiave = New Global.TestCash.Form1().IniRead(Path.Combine(Uscita("002_TestCash/src"), "retail.ini"), "RENDIRESTO", "chiave")
             Dim comando As New SolvanoCommand(IPAddress.Loopback, 50100)
             Assert.True(comando.StartTransaction(1500, 58, 1))
             Using programma As Processo = TestCash()

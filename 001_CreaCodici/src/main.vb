@@ -361,6 +361,7 @@ Public Class main
 
         txtfile.Text = TheFile
         txtnomefile.Text = localpathd & "\" & TheFile
+        response.Close()
 
     End Sub
 
@@ -368,7 +369,7 @@ Public Class main
         ' Create request to remote machine
 
         Dim request As FtpWebRequest = DirectCast(WebRequest.Create(ServerName & TheFile), System.Net.FtpWebRequest)
-        request.Credentials = New Net.NetworkCredential(user, PassWord)
+        request.Credentials = New Net.NetworkCredential(UserName, PassWord)
         request.Method = System.Net.WebRequestMethods.Ftp.Rename
         ' The relative target moves the file into the Ordini_Test folder beside the current one.
         request.RenameTo = "../Ordini_Test/" & TheFile
@@ -415,9 +416,10 @@ Public Class main
         ftprequest.Credentials = New Net.NetworkCredential(user, passwordftp)
         ftprequest.Method = WebRequestMethods.Ftp.MakeDirectory
 
-        Dim reqstream As Stream = ftprequest.GetRequestStream()
-        reqstream.Close()
-        reqstream.Dispose()
+        ' MakeDirectory sends no data: the folder is made when the response comes back.
+        Dim response As FtpWebResponse = ftprequest.GetResponse()
+        response.Close()
+        response.Dispose()
 
     End Function
 
@@ -858,7 +860,8 @@ Public Class main
                                    MessageBoxButtons.OK, _
                                    MessageBoxIcon.Error)
                             ' On a failed header insert the jump skips every line and total, so no
-                            ' rows are left pointing at a missing Id_DOTes.
+                            ' rows are left pointing at a missing Id_DOTes; the file is closed first.
+                            reader.Close()
                             GoTo 300
 
                         End Try
@@ -866,7 +869,8 @@ Public Class main
 
                 Else
                     ' A document with the same NumeroDocRif and year already exists, so the rest
-                    ' of the file is skipped: no lines, totals or VAT rows are written.
+                    ' of the file is skipped and closed: no lines, totals or VAT rows are written.
+                    reader.Close()
                     GoTo 300
                 End If
 
@@ -946,9 +950,10 @@ Public Class main
                 valore = valore & ",''"
                 Dim cdarticolo As String
                 cdarticolo = col(2)
-                valore = valore & ", NULL "
+                Dim codicear As Object = DBNull.Value
+                valore = valore & ",@ar"
                 ' The article is matched on xCd_Web with commas removed, and the last match wins.
-                ' With no match, the description stays the raw code and the unit stays "NR".
+                ' With no match, Cd_Ar stays NULL, the description the raw code and the unit "NR".
                 sql = "SELECT * from ar where [xCd_Web] = @web "
                 If connessione.State = ConnectionState.Closed Then
                     connessionedati(1)
@@ -962,6 +967,7 @@ Public Class main
                 denrifago = ""
                 While cr1.Read()
                     cdarticolo = cr1.Item("Cd_ar").ToString
+                    codicear = cdarticolo
                     nome = cr1.Item("descrizione").ToString
                     um = cr1.Item("Cd_ARMisura").ToString
                     cdaliquota = cr1.Item("Cd_Aliquota_V").ToString
@@ -1005,8 +1011,8 @@ Public Class main
                 importo = Replace(col(3), ".", ",")
 
                 ' segnoimposta starts at 0 and becomes 1 at the first line with a negative total.
-                ' It stays 1 for every later line of the call and is written into Qta and
-                ' QtaEvadibile.
+                ' It stays 1 for every later line of the call. Qta and QtaEvadibile get the line's
+                ' quantity, col(3).
                 impostadadet = importo * impostadaint
                 If impostadadet < 0 Then
 
@@ -1015,9 +1021,9 @@ Public Class main
                     End If
 
                 End If
-                valore = valore & "," & segnoimposta & ""
+                valore = valore & "," & Replace(Replace(importo, ".", ""), ",", ".") & ""
                 valore = valore & ",1"
-                valore = valore & "," & segnoimposta & ""
+                valore = valore & "," & Replace(Replace(importo, ".", ""), ",", ".") & ""
                 valore = valore & ",0"
                 'prezzo unitario
                 valore = valore & "," & Replace(Replace(impostadaint, ".", ""), ",", ".") & ""
@@ -1069,6 +1075,7 @@ Public Class main
                 cmd.Parameters.AddWithValue("@tdoc", tdoc & "")
                 cmd.Parameters.AddWithValue("@clifor", cliforx & "")
                 cmd.Parameters.AddWithValue("@um", Trim(um) & "")
+                cmd.Parameters.AddWithValue("@ar", codicear)
                 ultID = Convert.ToInt32(cmd.ExecuteScalar())
                 ultid2 = ultID
 
@@ -1136,7 +1143,8 @@ Public Class main
         valore = valore & "," & Replace(Replace(impostadadet, ".", ""), ",", ".") & ""
         valore = valore & "," & Replace(Replace(impostadadet, ".", ""), ",", ".") & ""
 
-        totimponibile1 = impostadadet - (impostadadet * 22 / 100)
+        ' The tax is 22% of the taxable amount; the document total is the two together.
+        totimponibile1 = impostadadet * 22 / 100
 
         valore = valore & "," & Replace(Replace(totimponibile1, ".", ""), ",", ".") & ""
         valore = valore & "," & Replace(Replace(totimponibile1, ".", ""), ",", ".") & ""
@@ -1144,9 +1152,10 @@ Public Class main
 
         valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
         valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
-        impostadadet = (importoivainclusa - impostadaint)
-        valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
-        valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
+        ' The merchandise totals are the lines' amounts, without the tax.
+        impostadadet = (importoivainclusa)
+        valore = valore & "," & Replace(Replace(impostadadet, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(impostadadet, ".", ""), ",", ".") & ""
 
         valore = valore & ",0"
         valore = valore & ",0"
@@ -1211,7 +1220,7 @@ Public Class main
             ' then "1234.50".
             valore = valore & "," & Replace(Replace(Format(impostadadet, "#,##0.00"), ".", ""), ",", ".") & ""
 
-            totimponibile1 = impostadadet - (impostadadet * 22 / 100)
+            totimponibile1 = impostadadet * 22 / 100
             valore = valore & "," & Replace(Replace(Format(totimponibile1, "#,##0.00"), ".", ""), ",", ".") & ""
             valore = valore & ",1"
             valore = valore & ",NULL)"

@@ -153,13 +153,15 @@ Public Class Form1
     End Sub
     Private c As Single
     ''' <summary>
-    ''' Busy-waits while calling DoEvents so the form keeps painting and handling input.
-    ''' DateAndTime.Timer counts seconds since midnight.
+    ''' Waits while calling DoEvents so the form keeps painting and handling input, sleeping
+    ''' 10 ms between calls. DateAndTime.Timer counts seconds since midnight, so the time passed
+    ''' is taken modulo a day.
     ''' </summary>
     Sub wait(ByVal seconds As Single)
         c = Microsoft.VisualBasic.DateAndTime.Timer
-        Do While Microsoft.VisualBasic.DateAndTime.Timer < c + seconds
+        Do While (Microsoft.VisualBasic.DateAndTime.Timer - c + 86400) Mod 86400 < seconds
             System.Windows.Forms.Application.DoEvents()
+            System.Threading.Thread.Sleep(10)
         Loop
     End Sub
 
@@ -275,6 +277,7 @@ Public Class Form1
         execPath = System.IO.Path.GetDirectoryName(assemblyCorrente.Location)
         execPath = execPath + "\"
         indirizzoip = IniRead(execPath & "retail.ini", "RENDIRESTO", "ip")
+        TestCash.SolvanoNetworkDriver.Source.SolvanoCommand.Chiave = IniRead(execPath & "retail.ini", "RENDIRESTO", "chiave")
     End Sub
     Friend Function IniRead(ByVal Filename As String, ByVal Section As String, ByVal Key As String, Optional ByVal lpDefault As String = "", Optional ByVal bRaiseError As Boolean = False) As String
         ' The API writes into this buffer, so it must be allocated beforehand; values longer than

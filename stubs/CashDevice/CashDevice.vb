@@ -3,14 +3,16 @@
 ' frame, signed as the device signs them (16-character HMAC, 2-character CRC), and keeps one
 ' simulated transaction. Setting: the first argument is the cash, in hundredths, that the
 ' customer puts in during a payment or a refill; by default a payment gets the amount requested
-' and a refill nothing. Every frame received is logged on standard output.
+' and a refill nothing (-1 keeps that). The second argument is the device's HMAC key, by default
+' the one that TestCash's retail.ini gives as [RENDIRESTO] chiave. Every frame received is logged
+' on standard output.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
 Imports System.Text
 
 Module CashDevice
-    Const Chiave As String = "password_di_24_caratteri"
+    Private Chiave As String = "password_di_24_caratteri"
     Const OK As Byte = &HF0, CRC_ERROR As Byte = &H2, HMAC_ERROR As Byte = &H3, GENERIC_ERROR As Byte = &H4
     Const UNKNOWN As Byte = &HF2, OUT_OF_RANGE As Byte = &HF4
     Const IN_CORSO As Byte = &H41, ANNULLATA As Byte = &H50, COMPLETATA As Byte = &H51
@@ -22,6 +24,7 @@ Module CashDevice
 
     Sub Main(ByVal args As String())
         If args.Length > 0 Then contante = CInt(args(0))
+        If args.Length > 1 Then Chiave = args(1)
         Dim server As New TcpListener(IPAddress.Loopback, 50100)
         server.Start()
         Log("LISTENING 127.0.0.1:50100")

@@ -4,6 +4,12 @@ Imports System.Threading
 
 Namespace SolvanoNetworkDriver.Source
     Friend Class SolvanoCommand
+        ''' <summary>
+        ''' The HMAC key shared with the device, from [RENDIRESTO] chiave in retail.ini; Form1.leggini
+        ''' sets it before any command is sent. Command and Response both sign with it.
+        ''' </summary>
+        Friend Shared Chiave As String = ""
+
         Friend Class Command
             Public Stx As Byte = &H2
             Public Address As Byte = &H32
@@ -54,8 +60,8 @@ Namespace SolvanoNetworkDriver.Source
                 Return Datas
             End Function
             ''' <summary>
-            ''' The HMAC covers Address through the last data byte and leaves out Stx. The key must
-            ''' match the one in Response.ISHMacValid, or every reply fails the check.
+            ''' The HMAC covers Address through the last data byte and leaves out Stx. The key is
+            ''' SolvanoCommand.Chiave, which Response.ISHMacValid also uses.
             ''' </summary>
             Private Sub CalculateHMac()
                 Dim index As Integer = 0
@@ -67,7 +73,7 @@ Namespace SolvanoNetworkDriver.Source
                 For i As Integer = 0 To DataLength - 1
                     Datas(Threading.Interlocked.Increment(index) - 1) = Data(i)
                 Next
-                HMac = Utilities.CalculateHMac(System.Text.Encoding.ASCII.GetBytes("password_di_24_caratteri"), Datas, 0, Datas.Length)
+                HMac = Utilities.CalculateHMac(System.Text.Encoding.ASCII.GetBytes(Chiave), Datas, 0, Datas.Length)
             End Sub
             ''' <summary>
             ''' The CRC covers Address through the last HMAC byte, so it must run after
@@ -267,7 +273,7 @@ Namespace SolvanoNetworkDriver.Source
                     ' the same range Command.CalculateHMac signs. The count comes from the number
                     ' of bytes read, so it matches only when the read holds exactly one frame with
                     ' nothing after Etx.
-                    Dim calculatedHMAC As Byte() = Utilities.CalculateHMac(System.Text.Encoding.ASCII.GetBytes("password_di_24_caratteri"), receivedData, 1, receivedData.Length - 20)
+                    Dim calculatedHMAC As Byte() = Utilities.CalculateHMac(System.Text.Encoding.ASCII.GetBytes(Chiave), receivedData, 1, receivedData.Length - 20)
                     ' Differences are collected over every byte, and a length mismatch also
                     ' counts, so the loop never stops at the first mismatching byte.
                     Dim diff As Integer = calculatedHMAC.Length Xor HMac.Length
@@ -342,10 +348,15 @@ Namespace SolvanoNetworkDriver.Source
 
                     Dim bytes As Byte() = New Byte(4095) {}
                     Dim IntLen As Integer = 0
-                    ' A single Read, up to 4096 bytes, is taken as the whole reply. If the device
-                    ' closes without answering, Read returns 0 and the reply becomes
-                    ' GENERIC_ERROR.
+                    ' Reads until the frame is whole, as many bytes as its length byte gives
+                    ' (DataLength - 9), however the reply is split. If the device closes before
+                    ' that, Read returns 0 and the short reply becomes GENERIC_ERROR.
                     IntLen = Stream.Read(bytes, 0, bytes.Length)
+                    Do While IntLen > 0 AndAlso (IntLen < 4 OrElse IntLen < bytes(3) - 9)
+                        Dim ReadLen As Integer = Stream.Read(bytes, IntLen, bytes.Length - IntLen)
+                        If ReadLen = 0 Then Exit Do
+                        IntLen += ReadLen
+                    Loop
                     Response = New Response(bytes, IntLen)
                     If Response.ResponseStatus = SolvanoCommand.Response.Status.OK Then
                         Me.DisconnectToClient()
@@ -355,6 +366,7 @@ Namespace SolvanoNetworkDriver.Source
                     Return False
                 Catch ex As Exception
                     ' Errors here are shown to the user, and the caller only sees False.
+                    Me.Client.Close()
                     Form1.TopMost = True
                     Form1.BringToFront()
                     Form1.WindowState = FormWindowState.Normal
@@ -377,6 +389,7 @@ Namespace SolvanoNetworkDriver.Source
                 Me.messageID = &H20
                 Return True
             Catch ex As Exception
+                Me.Client.Close()
                 Form1.TopMost = True
                 Form1.BringToFront()
                 Form1.WindowState = FormWindowState.Normal

@@ -10,8 +10,8 @@ Namespace SolvanoNetworkDriver.Source
 Module Utilities
 
     Function FormatToCurrency(ByVal Unformatted As Integer) As String
-        ' The amount is in hundredths, so 1234 gives "12.34".
-        FormatToCurrency = (Unformatted * 0.01F).ToString("0.00")
+        ' The amount is in hundredths, so 1234 gives "12.34", with a point whatever the culture.
+        FormatToCurrency = (Unformatted / 100D).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Function NumerizeAndConvertFromASCII(ByVal p As Byte(), ByVal Offset As Integer, ByVal Leng As Integer) As Integer
@@ -69,8 +69,10 @@ Module Utilities
     End Function
 
     Function CalculateHMac(ByVal Password As Byte(), ByVal BytesToSign As Byte(), ByVal Index As Integer, ByVal Len As Integer) As Byte()
-        Dim hmacsha As HMACSHA256 = New HMACSHA256(Password)
-        Dim hash As Byte() = hmacsha.ComputeHash(BytesToSign, Index, Len)
+        Dim hash As Byte()
+        Using hmacsha As HMACSHA256 = New HMACSHA256(Password)
+            hash = hmacsha.ComputeHash(BytesToSign, Index, Len)
+        End Using
         ' CRYPTO_LIB.dll Need only the last 64 bits of the 256 calculated
         Dim signature As Byte() = New Byte(7) {}
         Array.Copy(hash, hash.Length - 8, signature, 0, 8)
@@ -96,11 +98,12 @@ Module Utilities
     End Function
     Public Function IsDeviceConnected(ByVal Ip As System.Net.IPAddress) As Boolean
         Try
-            Dim mySender As New System.Net.NetworkInformation.Ping()
-            ' This blocks the caller until a reply arrives or the ping times out. Any exception
-            ' counts as not connected.
-            Dim myReply = mySender.Send(Ip)
-            Return myReply.Status = IPStatus.Success
+            Using mySender As New System.Net.NetworkInformation.Ping()
+                ' This blocks the caller until a reply arrives or the ping times out. Any exception
+                ' counts as not connected.
+                Dim myReply = mySender.Send(Ip)
+                Return myReply.Status = IPStatus.Success
+            End Using
         Catch ex As System.Exception
             Return False
         End Try
@@ -157,10 +160,11 @@ Module Utilities
                                     Dim localEndPoint As New System.Net.IPEndPoint(ip.Address, 0)
                                     Dim remoteEndPoint As New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, 50100)
                                     Try
-                                        Dim client As New PersonalUdpClient(localEndPoint)
+                                        Using client As New PersonalUdpClient(localEndPoint)
 
-                                        client.Send(bytesSend, bytesSend.Length, remoteEndPoint)
-                                        client.Close()
+                                            client.Send(bytesSend, bytesSend.Length, remoteEndPoint)
+                                            client.Close()
+                                        End Using
 
                                     Catch ex As Exception
                                         Form1.TopMost = True
@@ -209,10 +213,11 @@ Module Utilities
                                     Dim localEndPoint As New System.Net.IPEndPoint(System.Net.IPAddress.Parse(ip.Address.ToString), 0)
                                     Dim remoteEndPoint As New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, 50100)
                                     Try
-                                        Dim client As New PersonalUdpClient(localEndPoint)
+                                        Using client As New PersonalUdpClient(localEndPoint)
 
-                                        client.Send(bytesSend, bytesSend.Length, remoteEndPoint)
-                                        client.Close()
+                                            client.Send(bytesSend, bytesSend.Length, remoteEndPoint)
+                                            client.Close()
+                                        End Using
 
                                     Catch ex As Exception
                                         Form1.TopMost = True
