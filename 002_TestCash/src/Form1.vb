@@ -151,7 +151,7 @@ Public Class Form1
             End If
         End If
     End Sub
-    Private c As Single
+    Private c As Double
     ''' <summary>
     ''' Waits while calling DoEvents so the form keeps painting and handling input, sleeping
     ''' 10 ms between calls. DateAndTime.Timer counts seconds since midnight, so the time passed
