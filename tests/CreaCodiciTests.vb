@@ -10,25 +10,9 @@ Public Class CreaCodiciTests
     Private Const ConfigFtp As String = "[FTP]" & vbLf & "serverpath=ftp://127.0.0.1:2121/tariffe.example/TariffarioTabacchi/" & vbLf
     Private Const ConfigDatabase As String = "[DATABASE]" & vbLf & "server=127.0.0.1" & vbLf & "nomedb=gestionale" & vbLf & "utente=sa" & vbLf & "password=standin" & vbLf
 
-    Private Shared Function Temporanea() As String
-        Dim cartella As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(cartella)
-        Return cartella
-    End Function
-
-    ' A copy of the build output with its folders, Tariffario\storico\ included but not what a
-    ' start left in them, and its own config.ini.
+    ' A copy of the build output with Tariffario\storico\ and its own config.ini.
     Private Shared Function Programma(ByVal config As String) As String
-        Dim origine As String = Uscita("001_CreaCodici/src")
-        Dim cartella As String = Temporanea()
-        For Each sotto As String In Directory.GetDirectories(origine, "*", SearchOption.AllDirectories)
-            Directory.CreateDirectory(sotto.Replace(origine, cartella))
-        Next
-        For Each file As String In Directory.GetFiles(origine)
-            IO.File.Copy(file, file.Replace(origine, cartella))
-        Next
-        IO.File.WriteAllText(Path.Combine(cartella, "config.ini"), config)
-        Return cartella
+        Return Copia("001_CreaCodici/src", "config.ini", config)
     End Function
 
     Private Shared Function Avvia(ByVal cartella As String, ByVal parola As String) As Processo

@@ -21,6 +21,29 @@ Public Module Programmi
         Return Path.Combine(Radice, progetto, "bin", "Debug", "net48")
     End Function
 
+    Public Function Temporanea() As String
+        Dim cartella As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(cartella)
+        Return cartella
+    End Function
+
+    ''' <summary>
+    ''' A copy of a project's build output with its folders but not what a start left in them, and
+    ''' its settings file written anew.
+    ''' </summary>
+    Public Function Copia(ByVal progetto As String, ByVal impostazioni As String, ByVal testo As String) As String
+        Dim origine As String = Uscita(progetto)
+        Dim cartella As String = Temporanea()
+        For Each sotto As String In Directory.GetDirectories(origine, "*", SearchOption.AllDirectories)
+            Directory.CreateDirectory(sotto.Replace(origine, cartella))
+        Next
+        For Each file As String In Directory.GetFiles(origine)
+            IO.File.Copy(file, file.Replace(origine, cartella))
+        Next
+        IO.File.WriteAllText(Path.Combine(cartella, impostazioni), testo)
+        Return cartella
+    End Function
+
     Public Class Processo
         Implements IDisposable
         Public ReadOnly P As Process

@@ -87,12 +87,7 @@ Public Class TestCashTests
     <Fact>
     Public Sub ChiaveDiRetailIni_FirmaIComandi()
         ' A copy of the program whose retail.ini gives the key of a device set to another one.
-        Dim cartella As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(cartella)
-        For Each file As String In Directory.GetFiles(Uscita("002_TestCash/src"))
-            IO.File.Copy(file, Path.Combine(cartella, Path.GetFileName(file)))
-        Next
-        IO.File.WriteAllText(Path.Combine(cartella, "retail.ini"), "[RENDIRESTO]" & vbLf & "ip=127.0.0.1" & vbLf & "chiave=un_altra_chiave" & vbLf)
+        Dim cartella As String = Copia("002_TestCash/src", "retail.ini", "[RENDIRESTO]" & vbLf & "ip=127.0.0.1" & vbLf & "chiave=un_altra_chiave" & vbLf)
         Using dispositivo As Processo = StandIn("CashDevice", "-1 un_altra_chiave"), programma As Processo = TestCash("VERSAMENTO|1500", cartella)
             Assert.True(programma.Finito())
             Assert.Equal(1, dispositivo.Conta("status=51 requested=1500 paid=1500"))
