@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Text
 
 Public Class Form1
     Public indirizzoip As String
@@ -9,19 +8,17 @@ Public Class Form1
     End Sub
 
     Private Sub startimporto()
-        Dim encoding As New ASCIIEncoding()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
         Dim comando As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         Try
 
             ' Val reads the leading number of the text and gives 0 for an empty or non-numeric
             ' amount.
-            If comando.StartTransaction(Val(TextBox12.Text), Val(58), 1) Then
+            If comando.StartTransaction(Val(TextBox12.Text), 58, 1) Then
 
                 ' Reads the status once right away, then every 500 ms through Timer1_Tick until
-                ' checksato stops the timer.
-                checksato()
+                ' checkstato stops the timer.
+                checkstato()
                 TopMost = False
                 If CheckBox1.CheckState = CheckState.Unchecked Then
                     WindowState = FormWindowState.Minimized
@@ -34,7 +31,7 @@ Public Class Form1
                 TopMost = False
                 WindowState = FormWindowState.Normal
                 ' When the start is refused, the result of this status call is not checked.
-                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, Val(80))
+                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, 80)
             End If
         Catch ex As Exception
             Timer1.Stop()
@@ -43,14 +40,12 @@ Public Class Form1
     End Sub
 
     Private Sub startrefil()
-        Dim encoding As New ASCIIEncoding()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
         Dim comando As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         Try
             If comando.StartRefill() Then
 
-                checksato()
+                checkstato()
                 TopMost = False
                 If CheckBox1.CheckState = CheckState.Unchecked Then
                     WindowState = FormWindowState.Minimized
@@ -61,7 +56,7 @@ Public Class Form1
                 Timer1.Stop()
                 TopMost = False
                 WindowState = FormWindowState.Normal
-                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, Val(80))
+                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, 80)
             End If
         Catch ex As Exception
             Timer1.Stop()
@@ -69,14 +64,12 @@ Public Class Form1
         End Try
     End Sub
     Private Sub stoprefil()
-        Dim encoding As New ASCIIEncoding()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
         Dim comando As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         Try
             If comando.StopRefill() Then
 
-                checksato()
+                checkstato()
                 TopMost = False
                 If CheckBox1.CheckState = CheckState.Unchecked Then
                     WindowState = FormWindowState.Minimized
@@ -87,7 +80,7 @@ Public Class Form1
                 Timer1.Stop()
                 TopMost = False
                 WindowState = FormWindowState.Normal
-                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, Val(80))
+                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, 80)
             End If
         Catch ex As Exception
             Timer1.Stop()
@@ -96,13 +89,11 @@ Public Class Form1
     End Sub
 
     Private Sub startprelievo()
-        Dim encoding As New ASCIIEncoding()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
         Dim comando As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         Try
-            If comando.StartWithdrawal(Val(TextBox12.Text), Val(58)) Then
-                checksato()
+            If comando.StartWithdrawal(Val(TextBox12.Text), 58) Then
+                checkstato()
                 TopMost = False
                 If CheckBox1.CheckState = CheckState.Unchecked Then
                     WindowState = FormWindowState.Minimized
@@ -113,7 +104,7 @@ Public Class Form1
                 Timer1.Stop()
                 TopMost = False
                 WindowState = FormWindowState.Normal
-                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, Val(80))
+                comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, 80)
             End If
         Catch ex As Exception
             Timer1.Stop()
@@ -125,9 +116,7 @@ Public Class Form1
         ' leggini must run first, because every command builds its IPAddress from indirizzoip. An
         ' empty value makes IPAddress.Parse throw here, during load.
         leggini()
-        Dim encoding As New ASCIIEncoding()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
         Dim comando1 As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         ' Cancels whatever the machine may still have pending before this launch starts a new
         ' transaction.
@@ -135,10 +124,10 @@ Public Class Form1
         Timer1.Stop()
         ' The command line is expected as "OPERATION|amount"; a non-empty line without a "|" makes
         ' campi(1) throw. Any operation other than VERSAMENTO starts a withdrawal.
-        Dim test As String = Command()
+        Dim lineacomando As String = Command()
         Dim campi() As String
-        campi = test.Split("|")
-        If test <> "" Then
+        campi = lineacomando.Split("|")
+        If lineacomando <> "" Then
             WindowState = FormWindowState.Minimized
             TextBox12.Text = campi(1)
             ' Half-second pause, with messages still pumped, before the requested operation
@@ -151,15 +140,15 @@ Public Class Form1
             End If
         End If
     End Sub
-    Private c As Double
+    Private inizio As Double
     ''' <summary>
     ''' Waits while calling DoEvents so the form keeps painting and handling input, sleeping
     ''' 10 ms between calls. DateAndTime.Timer counts seconds since midnight, so the time passed
     ''' is taken modulo a day.
     ''' </summary>
     Sub wait(ByVal seconds As Single)
-        c = Microsoft.VisualBasic.DateAndTime.Timer
-        Do While (Microsoft.VisualBasic.DateAndTime.Timer - c + 86400) Mod 86400 < seconds
+        inizio = Microsoft.VisualBasic.DateAndTime.Timer
+        Do While (Microsoft.VisualBasic.DateAndTime.Timer - inizio + 86400) Mod 86400 < seconds
             System.Windows.Forms.Application.DoEvents()
             System.Threading.Thread.Sleep(10)
         Loop
@@ -205,14 +194,12 @@ Public Class Form1
     ) As Integer
 
 
-    Private Sub checksato()
-        Dim encoding As New ASCIIEncoding()
+    Private Sub checkstato()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
 
         Dim comando As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         Try
-            If comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, Val(80)) Then
+            If comando.GetTransactionStatus(Val(TextBox12.Text), 0, 0, 0, 1, 80) Then
                 Me.Refresh()
                 If CheckBox1.CheckState = CheckState.Checked Then
                     ' In Debug mode only status 51 stops polling, and the window stays open.
@@ -246,16 +233,14 @@ Public Class Form1
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
-        checksato()
+        checkstato()
     End Sub
 
     Private Sub Button2_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Button2.Click
         annullatransazione()
     End Sub
     Private Sub annullatransazione()
-        Dim encoding As New ASCIIEncoding()
         Dim ipaddress As IPAddress = IPAddress.Parse(indirizzoip)
-        Dim ipadr = encoding.GetBytes(58)
 
         Dim comando As New TestCash.SolvanoNetworkDriver.Source.SolvanoCommand(ipaddress, 50100)
         Try
@@ -264,7 +249,7 @@ Public Class Form1
             Timer1.Stop()
             ' Reads the status once after cancelling. Outside Debug mode, a status of 50 or 51
             ' here also ends the program.
-            checksato()
+            checkstato()
         Catch ex As Exception
             Timer1.Stop()
             MsgBox(ex.ToString)
