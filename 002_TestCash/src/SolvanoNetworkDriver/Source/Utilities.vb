@@ -25,34 +25,30 @@ Module Utilities
     End Function
 
     Sub DigitalizeAndConvertToASCII(ByVal Amount As Integer, ByRef Data As Byte(), ByVal Offset As Integer, ByVal Length As Integer)
-        Dim tmp As Integer = Amount
-        Dim Dummy As Byte() = New Byte(Length - 1) {}
-        Dim Boh As String
+        Dim Digits As Byte() = New Byte(Length - 1) {}
+        Dim Padded As String
         Dim I As Integer
-        Dim Val As Integer
-        Boh = CStr(Amount)
+        Dim Digit As Integer
+        Padded = CStr(Amount)
         ' put 0 inside the array
-        For I = 0 To Dummy.Length - 1
-            Dummy(I) = &H30
+        For I = 0 To Digits.Length - 1
+            Digits(I) = &H30
         Next
         ' Amount must fit in Length characters. A longer number gives Space a negative count, and
         ' it throws.
-        Boh = Space(Dummy.Length - Len(Boh)) & Boh
+        Padded = Space(Digits.Length - Len(Padded)) & Padded
         ' Organize string to array
-        For I = Dummy.Length - 1 To 0 Step -1
+        For I = Digits.Length - 1 To 0 Step -1
             ' Padding spaces and any non-digit, such as a minus sign, give Val 0 and stay '0'. For
             ' Amount 123 and Length 6 the field becomes "000123".
-            Val = Conversion.Val(Mid(Boh, I + 1, 1))
-            Dummy(I) += Val
-            tmp /= 10
+            Digit = Conversion.Val(Mid(Padded, I + 1, 1))
+            Digits(I) += Digit
         Next
         ' copy byte
-        I = Offset
         For K As Integer = 0 To Length - 1
-            ' The increment runs before I - 1 is read, so Min always picks the old index. Bytes
-            ' land in Data(Offset) to Data(Offset + Length - 1), so Data must already be at least
-            ' that long.
-            Data(Math.Min(Interlocked.Increment(I), I - 1)) = Dummy(K)
+            ' Bytes land in Data(Offset) to Data(Offset + Length - 1), so Data must already be at
+            ' least that long.
+            Data(Offset + K) = Digits(K)
         Next K
     End Sub
 
@@ -77,15 +73,15 @@ Module Utilities
         Dim signature As Byte() = New Byte(7) {}
         Array.Copy(hash, hash.Length - 8, signature, 0, 8)
         ' hexadecimal string which shall be converted to a 16 character ASCI array
-        Dim tmp As Byte() = New Byte(15) {}
+        Dim hexSignature As Byte() = New Byte(15) {}
         For I As Integer = 0 To 7
             ' Each byte becomes two uppercase hex digits, high nibble first at the even index, so
             ' 0x3A gives "3A".
-            tmp(I * 2 + 1) = CByte(Asc("0123456789ABCDEF".Substring(CInt(signature(I) And &HFS), 1)))
-            tmp(I * 2) = CByte(Asc("0123456789ABCDEF".Substring(CInt(CByte(signature(I) >> 4) And &HFS), 1)))
+            hexSignature(I * 2 + 1) = CByte(Asc("0123456789ABCDEF".Substring(signature(I) And &HF, 1)))
+            hexSignature(I * 2) = CByte(Asc("0123456789ABCDEF".Substring(signature(I) >> 4, 1)))
         Next
 
-        Return tmp
+        Return hexSignature
     End Function
     Function IsNetworkAvailable(ByVal ni As NetworkInterface, ByVal minimumSpeed As Long) As Boolean
         If ni.OperationalStatus <> OperationalStatus.Up OrElse ni.NetworkInterfaceType = NetworkInterfaceType.Loopback OrElse ni.NetworkInterfaceType = NetworkInterfaceType.Tunnel OrElse ni.Speed < minimumSpeed Then Return False
@@ -134,7 +130,7 @@ Module Utilities
     End Class
     Sub SetTrustedModeDHCP()
         ' IsBackground lets the process exit without waiting for the send to finish.
-        Dim oThrStaticIp As Thread = New Thread(
+        Dim oThrDhcp As Thread = New Thread(
             Sub()
                 ' The box is modal on this thread, so the broadcast is sent only after it is
                 ' closed.
@@ -184,7 +180,7 @@ Module Utilities
                 End Try
             End Sub) _
             With {.IsBackground = True}
-        oThrStaticIp.Start()
+        oThrDhcp.Start()
     End Sub
     Sub SetTrustedModeStatic(ByVal IpAddress As String, ByVal SubnetMask As String,
                              ByVal DefaultGateway As String)
