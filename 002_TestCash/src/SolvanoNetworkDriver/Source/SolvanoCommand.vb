@@ -343,8 +343,8 @@ Namespace SolvanoNetworkDriver.Source
                 Cmd.MessageID = messageID
                 Try
                     Dim Stream As NetworkStream = Client.GetStream()
-                    Dim rxData As Byte() = Cmd.GetMessage()
-                    Stream.Write(rxData, 0, rxData.Length)
+                    Dim txData As Byte() = Cmd.GetMessage()
+                    Stream.Write(txData, 0, txData.Length)
 
                     Dim bytes As Byte() = New Byte(4095) {}
                     Dim IntLen As Integer = 0
@@ -474,7 +474,7 @@ Namespace SolvanoNetworkDriver.Source
             Cmd.Data(8) = Currency
             Cmd.DataLength += 1
             Utilities.DigitalizeAndConvertToASCII(DocNumber, Cmd.Data, Cmd.DataLength, 4)
-            Cmd.DataLength += CByte(4)
+            Cmd.DataLength += 4
 
             If Me.SendMessage(Cmd, Response) Then
                 semCmd.Release()
