@@ -47,7 +47,7 @@ Public Class main
         InitializeComponent()
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub main_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.CenterToScreen()
         nomefilexls = Command()
         leggini()
@@ -376,11 +376,11 @@ Public Class main
 
         Try
             Dim response As FtpWebResponse = DirectCast(request.GetResponse, FtpWebResponse)
-            Dim reponseMsg As String = response.StatusDescription
+            Dim responseMsg As String = response.StatusDescription
             Dim responsecode As FtpStatusCode = response.StatusCode
             ' Only FileActionOK counts as success; any other status is shown to the user.
             If responsecode <> FtpStatusCode.FileActionOK Then
-                MessageBox.Show("Rename failed.  Returned status = _" & vbCrLf & "               " & responsecode & " " & reponseMsg)
+                MessageBox.Show("Rename failed.  Returned status = _" & vbCrLf & "               " & responsecode & " " & responseMsg)
             Else
             End If
 
@@ -438,7 +438,7 @@ Public Class main
         'inizio documento
         Dim impostadadoc4 As Double
         Dim totimponibile As Double
-        Dim totimponibile1 As Double
+        Dim totimposta As Double
         Dim reader As StreamReader
         Dim nfile As String
         Dim dataconteggio As Date
@@ -1144,14 +1144,14 @@ Public Class main
         valore = valore & "," & Replace(Replace(impostadadet, ".", ""), ",", ".") & ""
 
         ' The tax is 22% of the taxable amount; the document total is the two together.
-        totimponibile1 = impostadadet * 22 / 100
+        totimposta = impostadadet * 22 / 100
 
-        valore = valore & "," & Replace(Replace(totimponibile1, ".", ""), ",", ".") & ""
-        valore = valore & "," & Replace(Replace(totimponibile1, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(totimposta, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(totimposta, ".", ""), ",", ".") & ""
         impostadadet = (importoivainclusa)
 
-        valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
-        valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(impostadadet + totimposta, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(impostadadet + totimposta, ".", ""), ",", ".") & ""
         ' The merchandise totals are the lines' amounts, without the tax.
         impostadadet = (importoivainclusa)
         valore = valore & "," & Replace(Replace(impostadadet, ".", ""), ",", ".") & ""
@@ -1175,8 +1175,8 @@ Public Class main
         valore = valore & ",0"
         impostadadet = (importoivainclusa)
 
-        valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
-        valore = valore & "," & Replace(Replace(impostadadet + totimponibile1, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(impostadadet + totimposta, ".", ""), ",", ".") & ""
+        valore = valore & "," & Replace(Replace(impostadadet + totimposta, ".", ""), ",", ".") & ""
         valore = valore & ",0"
         valore = valore & ",0"
         valore = valore & ",0"
@@ -1220,8 +1220,8 @@ Public Class main
             ' then "1234.50".
             valore = valore & "," & Replace(Replace(Format(impostadadet, "#,##0.00"), ".", ""), ",", ".") & ""
 
-            totimponibile1 = impostadadet * 22 / 100
-            valore = valore & "," & Replace(Replace(Format(totimponibile1, "#,##0.00"), ".", ""), ",", ".") & ""
+            totimposta = impostadadet * 22 / 100
+            valore = valore & "," & Replace(Replace(Format(totimposta, "#,##0.00"), ".", ""), ",", ".") & ""
             valore = valore & ",1"
             valore = valore & ",NULL)"
             If connessione3.State = ConnectionState.Closed Then
@@ -1303,7 +1303,6 @@ Public Class main
             OpenFileDialog1.Filter = "All Files (*.*)|*.*|Excel files (*.xlsx|*.xlsx|Xls file (*.xls)|*.xls"
 
             If OpenFileDialog1.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-                Dim fileinfo As New IO.FileInfo(OpenFileDialog1.FileName)
                 Dim pathFiles As String = OpenFileDialog1.FileName
                 Dim Filename As String = IO.Path.GetFileName(pathFiles)
                 txtfile.Text = Filename
@@ -1543,8 +1542,6 @@ Public Class main
         Dim oleDa As OleDbDataAdapter
         Dim oleDs As DataSet
 
-
-        Dim OpenFileDialog1 As New OpenFileDialog()
 
         Label5.Text = "AGGIORNAMENTO IN CORSO ATTENDERE"
         Try
